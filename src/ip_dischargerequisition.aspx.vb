@@ -42,7 +42,7 @@ Partial Class IP_DischargeRequisition
         Dim gn As New GenFunction
         Dim dtDischarge As New DataTable
 
-        Dim m_ipAdmisisonBLL As New Cylaza.Mediware.CAS.Domain.IPAdmissionBLL
+        Dim ipAdmissionBLL As New Cylaza.Mediware.CAS.Domain.IPAdmissionBLL
         Dim counter As Integer
         Dim sb As New StringBuilder
         Dim currentTodayRequest As Boolean
@@ -55,7 +55,7 @@ Partial Class IP_DischargeRequisition
         Dim delayMinutes As Integer
         Dim nTotalBillGenerated As Integer
         Dim nTotalCleaningRequest As Integer
-        Dim nTotalRoomCleanedBilled As Integer
+        Dim nTotalRoomCleaned As Integer
         Dim nTotalReceiptGenerated As Integer
         Dim nTotalMedicineReturnRequests As Integer
         Dim nTotalMedicineReturn As Integer
@@ -67,7 +67,7 @@ Partial Class IP_DischargeRequisition
             ' The parse uses the same dd/MM/yyyy format that Page_Load writes into hidvdate.
             gn.ConvertToDate(hidvdate.Value, dtTrnDate, "dd/MM/yyyy")
             ' Rows are limited to the session's HoCode and the day parsed from hidvdate.
-            dtDischarge = m_ipAdmisisonBLL.GetDischargeStatus(HttpContext.Current.Session("HoCode"), dtTrnDate)
+            dtDischarge = ipAdmissionBLL.GetDischargeStatus(HttpContext.Current.Session("HoCode"), dtTrnDate)
             sb.AppendLine("    <table id='tblDischargeRqstn' class='CommonTable' cellspacing='0' cellpadding='0' width='100%'>")
             sb.AppendLine("    <thead>")
             sb.AppendLine("        <tr>")
@@ -363,7 +363,7 @@ Partial Class IP_DischargeRequisition
                     delayMinutes = DateDiff(DateInterval.Minute, previousDate, CDate(dr("RoomReady")))
                     previousDate = CDate(dr("RoomReady"))
                     dataAttr = dataAttr + " data-delay='" & delayMinutes & "'"
-                    nTotalRoomCleanedBilled = nTotalRoomCleanedBilled + 1
+                    nTotalRoomCleaned = nTotalRoomCleaned + 1
                 Else
                     cssStatus = ""
                     dataAttr = ""
@@ -405,7 +405,7 @@ Partial Class IP_DischargeRequisition
             sb.AppendLine(" <div class='SummaryCount'><span>" & nTotalBillGenerated & "</span></div><div class='SummaryNote'>Bill Generated</div>")
             sb.AppendLine(" <div class='SummaryCount'><span>" & nTotalReceiptGenerated & "</span></div><div class='SummaryNote'>Receipt Generated</div>")
             sb.AppendLine(" <div class='SummaryCount'><span>" & nTotalCleaningRequest & "</span></div><div class='SummaryNote'>Cleaning Request</div>")
-            sb.AppendLine(" <div class='SummaryCount'><span>" & nTotalRoomCleanedBilled & "</span></div><div class='SummaryNote'>Room Cleaned</div>")
+            sb.AppendLine(" <div class='SummaryCount'><span>" & nTotalRoomCleaned & "</span></div><div class='SummaryNote'>Room Cleaned</div>")
             divSummaryContent.InnerHtml = sb.ToString()
         Catch ex As Exception
             ' Failures are logged with the class, method and requested URL. The user sees only a
