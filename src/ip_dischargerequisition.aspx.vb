@@ -110,8 +110,8 @@ Partial Class IP_DischargeRequisition
                 End If
                 sb.AppendLine("<tr class='ClassReqRow' " & dataAttr & ">")
                 sb.AppendLine("    <td style=''>" & counter & "</td>")
-                ' req_date and PlanningDate (at 162) must be non-null. CDate on DBNull throws, and
-                ' the catch then replaces the whole table with the error message.
+                ' req_date and PlanningDate must be non-null. CDate on DBNull throws, and the catch
+                ' then logs it and calls ShowError, leaving both panels as they were.
                 sb.AppendLine("    <td style=''>" & gn.GetDateString(CDate(dr("req_date")), "dd/MM/yyyy hh:mm tt") & "</td>")
                 sb.AppendLine("    <td style=''>" & EncodeField(dr("pt_no")) & "")
                 sb.AppendLine("    </td>")
@@ -124,8 +124,8 @@ Partial Class IP_DischargeRequisition
                 sb.AppendLine("    <td style=''><span class='spnPatientName' style='max-width:70px !important'>" & EncodeField(dr("disch_reason")) & "</span></td>")
                 sb.AppendLine("    <td style='height:25px;'>")
                 sb.AppendLine("        <div class='Parent'>")
-                ' The same timestamp was already passed to CDate at 154, so this test only guards
-                ' the status cell.
+                ' The same timestamp was already passed to CDate for the Req. Date cell, so this
+                ' test only guards the status cell.
                 If Not IsDBNull(dr("req_date")) Then ' Discharge Requested
                     cssStatus = "Completed"
                     dataAttr = "data-date='" & gn.GetDateString(CDate(dr("req_date")), "dd/MM/yyyy hh:mm tt") & "'"
