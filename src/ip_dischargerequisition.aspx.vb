@@ -16,7 +16,7 @@ Partial Class IP_DischargeRequisition
             ' Len returns 0 for a missing vdate, so an absent parameter falls through to today's
             ' date.
             If Len(Request("vdate")) > 0 Then
-                hidvdate.Value = Request("vdate").ToString
+                hidvdate.Value = Request("vdate")
             Else
                 ' This format must match the one passed to ConvertToDate in GetDischargeRequests,
                 ' or the date will not round-trip.
